@@ -131,7 +131,7 @@ Public Class RelaysPlugin
 
     Private Sub worker_RunWorkerCompleted(ByVal sender As Object, ByVal e As System.ComponentModel.RunWorkerCompletedEventArgs)
         ' This handler runs on the UI thread, so the meter can be updated directly.
-        ucMeter.ParseInfo(CType(e.Result, List(Of ServerInfo)))
+        If e.Error Is Nothing Then ucMeter.ParseInfo(CType(e.Result, List(Of ServerInfo)))
         ' Counting restarts from zero after each poll, including the manual one.
         counter = 0
         timer.Start()
@@ -160,7 +160,7 @@ Public Class RelaysPlugin
     Public Sub ShowConfig() Implements rdjInterface.IPlugin.ShowConfig
         Using f As New frmSettings(iHost)
             f.ShowDialog()
-            serverList.Clear()
+            serverList = New List(Of ServerInfo)
             Dim setting As String = String.Empty
             For i As Integer = 1 To 10
                 setting = iHost.GetSetting(FileName, String.Format("Server{0}", i.ToString), "")

@@ -13,6 +13,7 @@ Public Class RelaysPluginTests
         Task.Run(Sub()
                      Do
                          Dim c As HttpListenerContext = listener.GetContext()
+                         If c.Request.RawUrl.Contains("slow") Then Threading.Thread.Sleep(3000)
                          Dim body() As Byte = Text.Encoding.UTF8.GetBytes(page)
                          c.Response.OutputStream.Write(body, 0, body.Length)
                          c.Response.Close()
@@ -66,9 +67,11 @@ Public Class RelaysPluginTests
     <Fact>
     Sub SettingsDialogSavesTheServersAndTheNextPollShowsThem()
         page = "{""icestats"":{""source"":{""listeners"":12}}}"
+        ' The dialog closes while the first poll waits on this slow server.
+        settings("Plugin_RelaysServer1") = "True|Old|" & Url & "/slow|0"
         Dim plugin As RelaysPlugin = StartPlugin()
         Dim meter As ucRelayMeter = plugin.LoadGUI()
-        Dim fill As New Timer With {.Interval = 100, .Enabled = True}
+        Dim fill As New Timer With {.Interval = 2000, .Enabled = True}
         AddHandler fill.Tick, Sub()
                                   For Each f As frmSettings In Application.OpenForms.OfType(Of frmSettings)().ToList()
                                       fill.Stop()
@@ -82,6 +85,8 @@ Public Class RelaysPluginTests
         Assert.Equal("True|New|" & Url & "|1", settings("Plugin_RelaysServer1"))
         Assert.Equal("", settings("Plugin_RelaysServer2"))
         Assert.Equal("2", settings("Plugin_RelaysInterval"))
+        WaitForTotal(meter, 12)
+        meter.btnUpdate.PerformClick()
         WaitForTotal(meter, 11)
         Assert.Equal({"New: 11"}, meter.lstServers.Items.Cast(Of String)())
     End Sub
