@@ -83,11 +83,11 @@ Public Class RelaysPlugin
         AddHandler ucMeter.ManualUpdate, AddressOf ucMeter_ManualUpdate
 
         serverList.Clear()
-        Dim setting As String = String.Empty
+        Dim setting As String
         ' Server settings are read from Server1 to Server10. A setting whose ServerInfo
         ' constructor throws is skipped.
         For i As Integer = 1 To 10
-            setting = iHost.GetSetting(FileName, String.Format("Server{0}", i.ToString), "")
+            setting = iHost.GetSetting(FileName, String.Format("Server{0}", i), "")
             Try
                 Dim newServer As New ServerInfo(setting)
                 ' At startup only enabled servers are kept.
@@ -161,9 +161,9 @@ Public Class RelaysPlugin
         Using f As New frmSettings(iHost)
             f.ShowDialog()
             serverList = New List(Of ServerInfo)
-            Dim setting As String = String.Empty
+            Dim setting As String
             For i As Integer = 1 To 10
-                setting = iHost.GetSetting(FileName, String.Format("Server{0}", i.ToString), "")
+                setting = iHost.GetSetting(FileName, String.Format("Server{0}", i), "")
                 Try
                     serverList.Add(New ServerInfo(setting))
                 Catch
@@ -240,7 +240,7 @@ Public Class RelaysPlugin
     Public ReadOnly Property PluginZone() As Integer Implements rdjInterface.IPlugin.PluginZone
         Get
             ' The zone comes from the settings and defaults to 0.
-            Return CInt(iHost.GetSetting(RelaysPlugin.FileName, "Zone", "0"))
+            Return CInt(iHost.GetSetting(FileName, "Zone", "0"))
         End Get
     End Property
 
